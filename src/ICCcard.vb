@@ -288,12 +288,13 @@ Err:
 
         StatusResult = modICCWinCard.SCardStatus(PublicWork.card_handle, ATR, ATRLen, StatusCode, protocol, atr_array, ATRLen1)
         If StatusResult = 0 Then
-            ' VB cases do not fall through, so state 3 leaves the result empty like any unlisted
-            ' state. Only states 5 and 6 count as a usable card.
+            ' The card was unpowered above, so an inserted card reports state 3. States 3, 5 and 6
+            ' count as a card in the reader.
             Select Case StatusCode
                 Case 1 ' SCARD_ABSENT
                     Icc_Status = "N"
                 Case 3 ' SCARD_SWALLOWED
+                    Icc_Status = "Y"
                 Case 6 ' SCARD_SPECIFIC
                     Icc_Status = "Y"
                 Case 5 ' SCARD_NEGOTIABLE
@@ -1167,11 +1168,11 @@ Err:
             First = First + L + 1
 
             ' The two length bytes are joined as decimal text, not as a 16-bit value. Bytes 0 and
-            ' 8 give "08", which is 8; bytes 1 and 0 give "10", which is 10.
+            ' 8 give "08", which is 8; bytes 1 and 0 give "10", which is 10. The TAC follows both.
             L = wkAPDU(First) & wkAPDU(First + 1)
             ReDim wkByte(L - 1)
             For J = 0 To L - 1
-                K = First + J + 1
+                K = First + J + 2
                 wkByte(J) = wkAPDU(K)
             Next J
             ICCEF1080.Tac(I) = HexByte.BytesToHex(wkByte)

@@ -444,7 +444,7 @@ Module modICCWinCard
     ''' SCARD_PROTOCOL_ mask. phCard receives the card handle, and pdwActiveProtocol receives the
     ''' protocol actually chosen.
     ''' </summary>
-    Public Declare Ansi Function SCardConnect Lib "winscard.dll" Alias "SCardConnectA" (ByVal hContext As Integer, ByRef szReader As String, ByVal dwShareMode As IntPtr, ByVal dwPreferredProtocols As IntPtr, ByRef phCard As IntPtr, ByRef pdwActiveProtocol As IntPtr) As Integer
+    Public Declare Ansi Function SCardConnect Lib "winscard.dll" Alias "SCardConnectA" (ByVal hContext As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szReader As String, ByVal dwShareMode As IntPtr, ByVal dwPreferredProtocols As IntPtr, ByRef phCard As IntPtr, ByRef pdwActiveProtocol As IntPtr) As Integer
     Public Declare Ansi Function SCardControl Lib "winscard.dll" (ByVal hCard As Long, ByVal dwControlCode As Long, ByRef lpInBuffer As Long, ByVal nInBufferSize As Long, ByRef lpOutBuffer As Long, ByVal nOutBufferSize As Long, ByRef lpBytesReturned As Long) As Long
     ''' <summary>
     ''' dwDisposition is one of SCARD_LEAVE_CARD, SCARD_RESET_CARD, SCARD_UNPOWER_CARD or
@@ -487,7 +487,7 @@ Module modICCWinCard
     ''' or needed on return. The reader list comes back as a multi-string of null-terminated names
     ''' that ends with an extra null.
     ''' </summary>
-    Public Declare Ansi Function SCardListReaders Lib "winscard.dll" Alias "SCardListReadersA" (ByVal hContext As IntPtr, ByRef mszGroups As String, ByRef mszReaders As String, ByRef pcchReaders As IntPtr) As Integer
+    Public Declare Ansi Function SCardListReaders Lib "winscard.dll" Alias "SCardListReadersA" (ByVal hContext As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchReaders As IntPtr) As Integer
     Public Declare Ansi Function SCardLocateCards Lib "winscard.dll" Alias "SCardLocateCardsA" (ByVal hContext As Long, ByRef mszCards As String, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
     Public Declare Ansi Function SCardLocateCardsByATR Lib "winscard.dll" Alias "SCardLocateCardsByATRA" (ByVal hContext As Long, ByRef rgAtrMasks() As SCARD_ATRMASK, ByVal cAtrs As Long, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
     Public Declare Ansi Function SCardReconnect Lib "winscard.dll" (ByVal hCard As Long, ByVal dwShareMode As Long, ByVal dwPreferredProtocols As Long, ByVal dwInitialization As Long, ByRef pdwActiveProtocol As Long) As Long
@@ -501,7 +501,7 @@ Module modICCWinCard
     ''' pdwState returns one of the values SCARD_UNKNOWN through SCARD_SPECIFIC, not SCARD_STATE_
     ''' flags.
     ''' </summary>
-    Public Declare Ansi Function SCardStatus Lib "winscard.dll" Alias "SCardStatusA" (ByVal hCard As Integer, ByRef szReaderName As String, ByRef pcchReaderLen As IntPtr, ByRef pdwState As IntPtr, ByRef pdwProtocol As IntPtr, ByVal pbAtr As ByteArray, ByRef pcbAtrLen As IntPtr) As Integer
+    Public Declare Ansi Function SCardStatus Lib "winscard.dll" Alias "SCardStatusA" (ByVal hCard As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal szReaderName As String, ByRef pcchReaderLen As IntPtr, ByRef pdwState As IntPtr, ByRef pdwProtocol As IntPtr, ByVal pbAtr As ByteArray, ByRef pcbAtrLen As IntPtr) As Integer
     ''' <summary>
     ''' pcbRecvLength is in/out: on entry it holds the size of pbRecvBuffer, and on return it holds
     ''' the number of bytes received, including the two status bytes. pioSendPci must match the
@@ -805,9 +805,9 @@ Module modICCWinCard
                 sw = "NO"
                 se = "NO"
                 sc = "NO"
-                If (li And &HFFFFFFFF) <> 0 Then sw = "YES"
-                If (li And &HFFFFFFFF) <> 0 Then se = "YES"
-                If (li And &HFFFFFFFF) <> 0 Then sc = "YES"
+                If (li And &H1) <> 0 Then sw = "YES"
+                If (li And &H2) <> 0 Then se = "YES"
+                If (li And &H4) <> 0 Then sc = "YES"
                 sh = "Card swallowing [" & sw & "]" & " Card ejection [" & se & "]" & " Card capture [" & sc & "]"
             End If
             If show_as = SHOW_AS_DWORD Then
