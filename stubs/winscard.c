@@ -13,7 +13,8 @@
  *   PINPAD <digits> what is typed on the reader's PIN pad
  *   EF <id>        an elementary file of the application, followed by its records:
  *   REC <hex>      one record, numbered from 1 in order of appearance
- * The PIN is record 1 of EF 00C2 (padded with F to 8 bytes). The TAC is a keyed 64-bit hash
+ * The PIN is record 1 of EF 00C2 (padded with F to 8 bytes); a TAC and a write to EF 00C2 need
+ * it verified since the card was powered or reset. The TAC is a keyed 64-bit hash
  * (FNV-1a over key, sequence number and data), not a bank's cryptography.
  */
 #include <stdint.h>
@@ -34,6 +35,7 @@
 #define MAX_EF 8
 #define MAX_REC 32
 #define MAX_TAC_REC 15
+#define MAX_HANDLES 1024
 
 typedef struct { int len; uint8_t data[255]; } rec_t;
 typedef struct { unsigned id; int nrec; rec_t rec[MAX_REC]; } ef_t;
@@ -54,7 +56,7 @@ static const uint8_t AID[] = {0xA0, 0x00, 0x00, 0x01, 0x72, 0x95, 0x00, 0x01};
 
 /* Contexts and card handles: numbers that are never reused; 0 marks a free slot. */
 static int32_t contexts[16];
-static struct { int32_t handle, context; } cards[64];
+static struct { int32_t handle, context; } cards[MAX_HANDLES];
 static int32_t next_id = 0x100;
 
 static const char *card_path(void) {
@@ -275,7 +277,7 @@ static int context_slot(int32_t h) {
 }
 
 static int card_slot(int32_t h) {
-    for (int i = 0; h && i < 64; i++) if (cards[i].handle == h) return i;
+    for (int i = 0; h && i < MAX_HANDLES; i++) if (cards[i].handle == h) return i;
     return -1;
 }
 
@@ -311,7 +313,7 @@ int32_t SCardConnectA(int32_t ctx, const char *reader, intptr_t share, intptr_t 
     } else if (card_present()) {
         load_card();
     }
-    for (int i = 0; i < 64 && slot < 0; i++) if (!cards[i].handle) slot = i;
+    for (int i = 0; i < MAX_HANDLES && slot < 0; i++) if (!cards[i].handle) slot = i;
     if (slot < 0) return (int32_t)0x80100006;
     cards[slot].handle = next_id++;
     cards[slot].context = ctx;
@@ -367,7 +369,7 @@ int64_t SCardReleaseContext(int32_t ctx) {
     int slot = context_slot(ctx);
     if (slot < 0) return E_INVALID_HANDLE;
     contexts[slot] = 0;
-    for (int i = 0; i < 64; i++)
+    for (int i = 0; i < MAX_HANDLES; i++)
         if (cards[i].handle && cards[i].context == ctx) { cards[i].handle = 0; unpower(); }
     return S_OK;
 }
