@@ -25,6 +25,7 @@
 
 #define S_OK 0
 #define E_INVALID_HANDLE ((int32_t)0x80100003)
+#define E_NO_MEMORY ((int32_t)0x80100006)
 #define E_INSUFFICIENT_BUFFER ((int32_t)0x80100008)
 #define E_UNKNOWN_READER ((int32_t)0x80100009)
 #define E_NO_SMARTCARD ((int32_t)0x8010000C)
@@ -35,6 +36,7 @@
 #define MAX_EF 8
 #define MAX_REC 32
 #define MAX_TAC_REC 15
+#define MAX_CONTEXTS 16
 #define MAX_HANDLES 1024
 
 typedef struct { int len; uint8_t data[255]; } rec_t;
@@ -55,7 +57,7 @@ static const uint8_t ATR[] = {0x3B, 0x02, 0x14, 0x50};
 static const uint8_t AID[] = {0xA0, 0x00, 0x00, 0x01, 0x72, 0x95, 0x00, 0x01};
 
 /* Contexts and card handles: numbers that are never reused; 0 marks a free slot. */
-static int32_t contexts[16];
+static int32_t contexts[MAX_CONTEXTS];
 static struct { int32_t handle, context; } cards[MAX_HANDLES];
 static int32_t next_id = 0x100;
 
@@ -64,14 +66,16 @@ static const char *card_path(void) {
     return p && *p ? p : NULL;
 }
 
+static void unpower(void) {
+    card.powered = card.verified = card.app_selected = 0;
+    card.current = NULL;
+}
+
 /* Forgets the power-up state when the card is gone or another card file is named. */
 static int card_present(void) {
     const char *p = card_path();
     int in = p && access(p, R_OK) == 0;
-    if (!in || strcmp(p, card.path) != 0) {
-        card.powered = card.verified = card.app_selected = 0;
-        card.current = NULL;
-    }
+    if (!in || strcmp(p, card.path) != 0) unpower();
     return in;
 }
 
@@ -272,7 +276,7 @@ static int apdu(const uint8_t *c, int n, uint8_t *out) {
 }
 
 static int context_slot(int32_t h) {
-    for (int i = 0; h && i < 16; i++) if (contexts[i] == h) return i;
+    for (int i = 0; h && i < MAX_CONTEXTS; i++) if (contexts[i] == h) return i;
     return -1;
 }
 
@@ -281,15 +285,10 @@ static int card_slot(int32_t h) {
     return -1;
 }
 
-static void unpower(void) {
-    card.powered = card.verified = card.app_selected = 0;
-    card.current = NULL;
-}
-
 int32_t SCardEstablishContext(uint32_t scope, intptr_t r1, intptr_t r2, intptr_t *ctx) {
-    for (int i = 0; i < 16; i++)
+    for (int i = 0; i < MAX_CONTEXTS; i++)
         if (!contexts[i]) { contexts[i] = next_id++; *ctx = contexts[i]; return S_OK; }
-    return (int32_t)0x80100006; /* SCARD_E_NO_MEMORY */
+    return E_NO_MEMORY;
 }
 
 int32_t SCardListReadersA(intptr_t ctx, const char *groups, char *readers, intptr_t *len) {
@@ -308,13 +307,12 @@ int32_t SCardConnectA(int32_t ctx, const char *reader, intptr_t share, intptr_t 
     if (!reader || strcmp(reader, READER) != 0) return E_UNKNOWN_READER;
     if (share != 3) {
         if (!card_present() || !load_card()) return E_NO_SMARTCARD;
-        if (!card.powered) unpower();
         card.powered = 1;
     } else if (card_present()) {
         load_card();
     }
     for (int i = 0; i < MAX_HANDLES && slot < 0; i++) if (!cards[i].handle) slot = i;
-    if (slot < 0) return (int32_t)0x80100006;
+    if (slot < 0) return E_NO_MEMORY;
     cards[slot].handle = next_id++;
     cards[slot].context = ctx;
     *hcard = cards[slot].handle;
