@@ -100,7 +100,7 @@ Public Class clsSSL
                 IPAddress.Parse(mCertBingingIP), CInt(Trim(mCertBingingPort)))
             Dim appGuid As System.Guid
             appGuid = New System.Guid(CType(System.Reflection.Assembly.GetExecutingAssembly().GetCustomAttributes(GetType(Runtime.InteropServices.GuidAttribute), False)(0), Runtime.InteropServices.GuidAttribute).Value)
-            Dim thumbprint As String = "3197ba9860e9840e0d536490c42af9a5caa5a091"
+            Dim thumbprint As String = "b92c46a8413f55aa7f7bc3af7c1cf395b5aad9c9"
             Dim cmd As String = ""
             cmd = "netsh http add urlacl url="
             cmd = cmd & mProd.mhttpPrefix2 & " user=everyone"

@@ -83,8 +83,8 @@ Public Class clsCert
     ' From Advapi32.dll 
     Private Declare Function CryptAcquireContextA Lib "Advapi32.dll" ( _
         ByRef hProv As IntPtr, _
-    <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszContainer As String, _
-    <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszProvider As String, _
+    <MarshalAs(UnmanagedType.LPStr)> ByVal pszContainer As String, _
+    <MarshalAs(UnmanagedType.LPStr)> ByVal pszProvider As String, _
     ByVal dwProvType As Integer, _
     ByVal dwFlags As Integer) As Boolean
 
@@ -337,7 +337,7 @@ err_handle:
             mStore = New X509Store(iStoreName, StoreLocation.CurrentUser)
             mStore.Open(OpenFlags.ReadWrite)
             Dim o As X509Certificate2
-            For Each o In mStore.Certificates
+            For Each o In New X509Certificate2Collection(mStore.Certificates)
                 mStore.Remove(o)
             Next
             mStore.Close()
@@ -459,7 +459,7 @@ err_handle:
         Dim myX509 As X509Certificate2
         Dim r As String = ""
         Try
-            myX509 = New X509Certificate2(iCertContext)
+            myX509 = CertFromContext(iCertContext)
             r = myX509.SerialNumber
         Catch ex As Exception
             mErrorCode = "GetCertSerialNumber Error=" + ex.Message
@@ -473,7 +473,7 @@ err_handle:
         Dim myX509 As X509Certificate2
         Dim r As String = ""
         Try
-            myX509 = New X509Certificate2(iCertContext)
+            myX509 = CertFromContext(iCertContext)
             r = Convert.ToBase64String(myX509.RawData)
         Catch ex As Exception
             mErrorCode = "GetCertRawData Error=" + ex.Message
@@ -674,7 +674,7 @@ err_handle:
         mErrorCode = ""
         Try
             Dim cert2 As X509Certificate2
-            cert2 = New X509Certificate2(iCertContext)
+            cert2 = CertFromContext(iCertContext)
             bt = cert2.Verify
 
             Dim ch As X509Chain
@@ -876,13 +876,13 @@ err_handle:
         Dim ctx As String
         Dim pcbToBeSigned As IntPtr = VarPtr(rgcbToBeSigned(0))
 
-        lRet = CryptSignMessage(SignParam, 1, 0, pbIn, cbIn, pbOut, cbOut)
+        lRet = CryptSignMessage(SignParam, 0, 1, pbIn, cbIn, pbOut, cbOut)
         If cbOut = 0 Then
             mErrorCode = mRoutine + "CryptSignMessage Data Size Error=" + CStr(Err.LastDllError)
             GoTo err_handle
         End If
         ReDim pbOut(cbOut - 1)
-        lRet = CryptSignMessage(SignParam, 1, 0, pbIn, cbIn, pbOut, cbOut)
+        lRet = CryptSignMessage(SignParam, 0, 1, pbIn, cbIn, pbOut, cbOut)
         If lRet = 0 Then
             mErrorCode = mRoutine + "CryptSignMessage Get Data  Error=" + CStr(Err.LastDllError)
             GoTo err_handle
@@ -1353,9 +1353,16 @@ FunctionEnd:
 
     Private Function VarPtr(ByVal e As Object) As IntPtr
         Dim gc As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
-        Dim addr As Integer = gc.AddrOfPinnedObject().ToInt32()
+        Dim addr As IntPtr = gc.AddrOfPinnedObject()
         gc.Free()
-        Return CType(addr, IntPtr)
+        Return addr
+    End Function
+
+    Private Function CertFromContext(ByVal iCertContext As IntPtr) As X509Certificate2
+        Dim ctx As CERT_CONTEXT = Marshal.PtrToStructure(iCertContext, GetType(CERT_CONTEXT))
+        Dim der(ctx.cbCertEncoded - 1) As Byte
+        Marshal.Copy(ctx.pbCertEncoded, der, 0, ctx.cbCertEncoded)
+        Return New X509Certificate2(der)
     End Function
 
 End Class
