@@ -820,7 +820,7 @@ Err:
             PublicWork.Sw12Status = Mid(PublicWork.Sw1Status, 1, 2) & Mid(PublicWork.Sw2Status, 1, 2)
             VerifyPIN2 = "VerifyPin2 Error"
             oErrorCode = "VerifyPIN2-VerifyPin Error"
-            If oSW12 = "10232" Then
+            If oSW12 = "6620" Then
                 VerifyPIN2 = "Card Locked"
                 oErrorCode = "Card Locked"
             End If
@@ -962,6 +962,7 @@ Err:
         PBAct = 0
 
         ICCEF1001.Issuer = ""
+        ICCEF1001.PBActCnt = 0
         ReDim ICCEF1001.PBAccount(7)
         ' Remark is always 30 bytes, and positions the card does not fill stay '@' (0x40). A
         ' remark longer than 30 bytes raises an index error that lands in the internal-error path.
@@ -1050,6 +1051,7 @@ Err:
         Dim TransAct As Integer
         TransAct = 0
         ReDim ICCEF1002.TransActno(7)
+        ICCEF1002.TransActnoCnt = 0
         For I = 0 To 7
             ICCEF1002.TransActno(I) = ""
         Next I

@@ -140,7 +140,7 @@ Public Class clsSSL
                 tmplog = "Cert Binding Fail " & result
                 WriteMBankLog(tmplog)
             End If
-            lsuccess = True
+            lsuccess = result.Contains("憑證新增成功")
         Catch ex As Exception
             mErrorCode = mRoutine & ex.Message
             mLog = "AddCertBinding Error=" & ex.Message

@@ -70,18 +70,18 @@ Module modICCWinCard
     Public Const SCARD_UNPOWER_CARD As Long = &H2
     Public Const SCARD_EJECT_CARD As Long = &H3
     Public Const FILE_DEVICE_SMARTCARD = &H31&
-    Public Const IOCTL_SMARTCARD_POWER As Long = 53
-    Public Const IOCTL_SMARTCARD_GET_ATTRIBUTE As Long = 57
-    Public Const IOCTL_SMARTCARD_SET_ATTRIBUTE As Long = 61
-    Public Const IOCTL_SMARTCARD_CONFISCATE As Long = 65
-    Public Const IOCTL_SMARTCARD_TRANSMIT As Long = 69
-    Public Const IOCTL_SMARTCARD_EJECT As Long = 73
-    Public Const IOCTL_SMARTCARD_SWALLOW As Long = 77
-    Public Const IOCTL_SMARTCARD_IS_PRESENT As Long = 89
-    Public Const IOCTL_SMARTCARD_IS_ABSENT As Long = 93
-    Public Const IOCTL_SMARTCARD_SET_PROTOCOL As Long = 97
-    Public Const IOCTL_SMARTCARD_GET_STATE As Long = 105
-    Public Const IOCTL_SMARTCARD_GET_LAST_ERROR As Long = 109
+    Public Const IOCTL_SMARTCARD_POWER As Long = 3211268
+    Public Const IOCTL_SMARTCARD_GET_ATTRIBUTE As Long = 3211272
+    Public Const IOCTL_SMARTCARD_SET_ATTRIBUTE As Long = 3211276
+    Public Const IOCTL_SMARTCARD_CONFISCATE As Long = 3211280
+    Public Const IOCTL_SMARTCARD_TRANSMIT As Long = 3211284
+    Public Const IOCTL_SMARTCARD_EJECT As Long = 3211288
+    Public Const IOCTL_SMARTCARD_SWALLOW As Long = 3211292
+    Public Const IOCTL_SMARTCARD_IS_PRESENT As Long = 3211304
+    Public Const IOCTL_SMARTCARD_IS_ABSENT As Long = 3211308
+    Public Const IOCTL_SMARTCARD_SET_PROTOCOL As Long = 3211312
+    Public Const IOCTL_SMARTCARD_GET_STATE As Long = 3211320
+    Public Const IOCTL_SMARTCARD_GET_LAST_ERROR As Long = 3211324
     Public Const FILE_ANY_ACCESS As Long = 0
     Public Const FILE_READ_ACCESS As Long = &H1
     Public Const FILE_WRITE_ACCESS As Long = &H2
@@ -466,7 +466,7 @@ Module modICCWinCard
     ''' pcbAttrLen is in/out: it carries the buffer size in and the number of bytes written out.
     ''' That count fits the array_length argument of show_byte_array_as.
     ''' </summary>
-    Public Declare Ansi Function SCardGetAttrib Lib "winscard.dll" (ByVal hCard As Long, ByVal dwAttrId As Long, ByRef pbAttr As ByteArray, ByRef pcbAttrLen As Long) As Long
+    Public Declare Ansi Function SCardGetAttrib Lib "winscard.dll" (ByVal hCard As Long, ByVal dwAttrId As Long, ByVal pbAttr() As Byte, ByRef pcbAttrLen As Long) As Long
     Public Declare Ansi Function SCardGetCardTypeProviderName Lib "winscard.dll" Alias "SCardGetCardTypeProviderNameA" (ByVal hContext As Long, ByRef szCardName As String, ByVal dwProviderId As Long, ByRef szProvider As String, ByRef pcchProvider As Long) As Long
     Public Declare Ansi Function SCardGetProviderId Lib "winscard.dll" Alias "SCardGetProviderIdA" (ByVal hContext As Long, ByRef szCard As String, ByRef pguidProviderId As GUID) As Long
     ''' <summary>
@@ -474,7 +474,7 @@ Module modICCWinCard
     ''' already knows. dwEventState returns the new flags, with SCARD_STATE_CHANGED set when they
     ''' differ.
     ''' </summary>
-    Public Declare Ansi Function SCardGetStatusChange Lib "winscard.dll" Alias "SCardGetStatusChangeA" (ByVal hContext As Long, ByVal dwTimeout As Long, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
+    Public Declare Ansi Function SCardGetStatusChange Lib "winscard.dll" Alias "SCardGetStatusChangeA" (ByVal hContext As Long, ByVal dwTimeout As Long, <[In], Out> ByVal rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
     Public Declare Ansi Function SCardIntroduceCardType Lib "winscard.dll" Alias "SCardIntroduceCardTypeA" (ByVal hContext As Long, ByRef szCardName As String, ByRef pguidPrimaryProvider As GUID, ByRef pguidInterfaces As GUID, ByVal dwInterfaceCount As Long, ByVal pbAtr As ByteArray, ByVal pbAtrMask As ByteArray, ByVal cbAtrLen As Long) As Long
     Public Declare Ansi Function SCardIntroduceReader Lib "winscard.dll" Alias "SCardIntroduceReaderA" (ByVal hContext As Long, ByRef szReaderName As String, ByRef szDeviceName As String) As Long
     Public Declare Ansi Function SCardIntroduceReaderGroup Lib "winscard.dll" Alias "SCardIntroduceReaderGroupA" (ByVal hContext As Long, ByRef szGroupName As String) As Long
@@ -488,8 +488,8 @@ Module modICCWinCard
     ''' that ends with an extra null.
     ''' </summary>
     Public Declare Ansi Function SCardListReaders Lib "winscard.dll" Alias "SCardListReadersA" (ByVal hContext As IntPtr, <MarshalAs(UnmanagedType.LPStr)> ByVal mszGroups As String, ByVal mszReaders As String, ByRef pcchReaders As IntPtr) As Integer
-    Public Declare Ansi Function SCardLocateCards Lib "winscard.dll" Alias "SCardLocateCardsA" (ByVal hContext As Long, ByRef mszCards As String, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
-    Public Declare Ansi Function SCardLocateCardsByATR Lib "winscard.dll" Alias "SCardLocateCardsByATRA" (ByVal hContext As Long, ByRef rgAtrMasks() As SCARD_ATRMASK, ByVal cAtrs As Long, ByRef rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
+    Public Declare Ansi Function SCardLocateCards Lib "winscard.dll" Alias "SCardLocateCardsA" (ByVal hContext As Long, ByRef mszCards As String, <[In], Out> ByVal rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
+    Public Declare Ansi Function SCardLocateCardsByATR Lib "winscard.dll" Alias "SCardLocateCardsByATRA" (ByVal hContext As Long, ByVal rgAtrMasks() As SCARD_ATRMASK, ByVal cAtrs As Long, <[In], Out> ByVal rgReaderStates() As SCARD_READERSTATE, ByVal cReaders As Long) As Long
     Public Declare Ansi Function SCardReconnect Lib "winscard.dll" (ByVal hCard As Long, ByVal dwShareMode As Long, ByVal dwPreferredProtocols As Long, ByVal dwInitialization As Long, ByRef pdwActiveProtocol As Long) As Long
     Public Declare Ansi Function SCardReleaseContext Lib "winscard.dll" (ByVal hContext As Integer) As Long
     Public Declare Ansi Sub SCardReleaseStartedEvent Lib "winscard.dll" (ByVal hStartedEventHandle As Long)
@@ -523,10 +523,10 @@ Module modICCWinCard
                                                                     ByRef DataOut As String,
                                                                      ByRef DataOutLen As Long) As Long
     Public Structure GUID
-        Dim Data1 As Long
-        Dim Data2 As Integer
-        Dim Data3 As Integer
-        Dim Data4() As Byte
+        Dim Data1 As Integer
+        Dim Data2 As Short
+        Dim Data3 As Short
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=8)> Dim Data4() As Byte
     End Structure
     ''' <summary>
     ''' Wraps a managed byte array. Bytes must be allocated before use, because show_byte_array_as
@@ -580,16 +580,16 @@ Module modICCWinCard
     End Structure
     Public Structure SCARD_READERSTATE
         Dim szReader As String
-        Dim pvUserData As Long
-        Dim dwCurrentState As Long
-        Dim dwEventState As Long
-        Dim cbAtr As Long
-        Dim rgbAtr() As Byte
+        Dim pvUserData As IntPtr
+        Dim dwCurrentState As Integer
+        Dim dwEventState As Integer
+        Dim cbAtr As Integer
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=36)> Dim rgbAtr() As Byte
     End Structure
     Public Structure SCARD_ATRMASK
-        Dim cbAtr As Long
-        Dim rgbAtr() As Byte
-        Dim rgbMask() As Byte
+        Dim cbAtr As Integer
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=36)> Dim rgbAtr() As Byte
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=36)> Dim rgbMask() As Byte
     End Structure
     Public Structure SECURITY_ATTRIBUTES
         Dim nLength As Long
@@ -776,10 +776,10 @@ Module modICCWinCard
             ' then form one 16-bit little-endian number, so {&H34, &H12, &H05, &H01} gives
             ' "1.5.1234". No part is zero-padded.
             For i = array_length - 1 To 2 Step -1
-                sh = sh & Trim(Str(Hex(byte_array.Bytes(i)))) & "."
+                sh = sh & Hex(byte_array.Bytes(i)) & "."
             Next i
             li = byte_array.Bytes(1) * 256 + byte_array.Bytes(0)
-            sh = sh & Trim(Str(Hex(li)))
+            sh = sh & Hex(li)
         Else
             For i = 0 To array_length - 1
                 ' Little-endian sum in which byte i is weighted by 256^i, so {&H10, &H27} gives 16
@@ -814,7 +814,7 @@ Module modICCWinCard
                 ' Pads the hex text to eight digits and adds a 0x prefix, so 4660 gives
                 ' "0x00001234". A value wider than 32 bits gives more than eight digits, because
                 ' the padding only ever lengthens the text.
-                sh = Trim(Str(Hex(li)))
+                sh = Hex(li)
                 While Len(sh) < 8
                     sh = "0" & sh
                 End While
@@ -853,7 +853,7 @@ Module modICCWinCard
             ' the lower four give the port or unit. For example, &H00200001 gives iff 32 and port
             ' 1, which is shown as "USB, device number 1".
             If show_as = SHOW_AS_CHANNEL_ID And array_length = 4 Then
-                sh = Trim(Str(Hex(li)))
+                sh = Hex(li)
                 While Len(sh) < 8
                     sh = "0" & sh
                 End While
@@ -900,7 +900,7 @@ Module modICCWinCard
         If sHex <> "" Then
             iLen = Len(Trim(sHex))
             For nIndex = 1 To iLen
-                sTmp = Mid(sHex, nIndex, 1)
+                sTmp = Mid(Trim(sHex), nIndex, 1)
                 Select Case sTmp
                     Case "0"
                         hex_2_binary = hex_2_binary & "0000"

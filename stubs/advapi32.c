@@ -22,8 +22,8 @@
 #define MAX_HANDLES 256
 
 static char *containers[MAX_CONTAINERS];
-/* Provider handles: small numbers that are never reused (clsCert keeps them in Integers and may
- * release one twice); 0 marks a free slot. */
+/* Provider handles: small numbers that are never reused (clsCert may release one twice); 0 marks
+ * a free slot. */
 static intptr_t handles[MAX_HANDLES];
 static intptr_t next_handle = 0x100;
 

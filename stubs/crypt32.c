@@ -2,14 +2,13 @@
  * Stand-in for the certificate and message part of Windows' crypt32.dll, for running
  * WebICCService114's clsCert off Windows. It is not the real library: it exports only what
  * clsCert's Declares call, with parameters of the sizes they pass (Integer int32_t, Long int64_t,
- * IntPtr intptr_t, Boolean result a 4-byte int; a ByVal Structure by value in the layout clsCert
+ * IntPtr intptr_t, Boolean result a 4-byte int; a ByRef Structure a pointer to the layout clsCert
  * declares), and hands the cryptography to OpenSSL: PKCS#12 for PFX blobs, PKCS#7 enveloped data
  * with the cipher that the caller names, PKCS#7 signed data with the named hash and the signer's
  * certificate in it. On failure errno is the Windows error code.
  *
  * Certificate contexts are CERT_CONTEXT structures in clsCert's layout (pCertInfo stays NULL: no
- * caller reads it). They and the stores lie in one region below 2 GB, since clsCert keeps a
- * context in an Integer. A memory store lives in memory. System store N is the folder that
+ * caller reads it). They and the stores lie in one region of slots. A memory store lives in memory. System store N is the folder that
  * Mono's X509Store(N, StoreLocation.CurrentUser) uses ($XDG_CONFIG_HOME or $HOME/.config, then
  * .mono/certs/N, with Root in Trust), one DER file a certificate under Mono's file name; a
  * certificate's private key is kept beside it in a PEM file of the same name ending in .key. The
@@ -23,7 +22,6 @@
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
-#include <sys/mman.h>
 #include <sys/stat.h>
 #include <unistd.h>
 #include <openssl/pem.h>
@@ -52,24 +50,25 @@
 #define CERT_CERT_PROP_ID 32
 #define EXPORT_PRIVATE_KEYS 4
 
-/* The structures as clsCert declares them (its CRYPT_INTEGER_BLOB holds two Integers). */
-typedef struct { const char *pszObjId; int32_t cbData, pbData; } ALGORITHM;
+/* The structures as clsCert declares them. */
+typedef struct { const char *pszObjId; int32_t cbData; uint8_t *pbData; } ALGORITHM;
 typedef struct {
     int32_t dwCertEncodingType; uint8_t *pbCertEncoded; int32_t cbCertEncoded;
     void *pCertInfo, *hCertStore;
 } CERT_CONTEXT;
 typedef struct { int32_t cbData; uint8_t *pbData; } DATA_BLOB;
 typedef struct {
-    int32_t cbSize, dwMsgEncodingType, hCryptProv; ALGORITHM ContentEncryptionAlgorithm;
-    int32_t pvEncryptionAuxInfo, dwFlags, dwInnerContentType;
+    int32_t cbSize, dwMsgEncodingType; intptr_t hCryptProv; ALGORITHM ContentEncryptionAlgorithm;
+    void *pvEncryptionAuxInfo; int32_t dwFlags, dwInnerContentType;
 } ENCRYPT_PARA;
 typedef struct {
     int32_t cbSize, dwMsgAndCertEncodingType, cCertStore; intptr_t *rghCertStore; int32_t dwFlags;
 } DECRYPT_PARA;
 typedef struct {
-    int32_t cbSize, dwMsgEncodingType, pSigningCert; ALGORITHM HashAlgorithm;
-    int32_t pvHashAuxInfo, cMsgCert, rgpMsgCert, cMsgCrl, rgpMsgCrl, cAuthAttr, rgAuthAttr,
-        cUnauthAttr, rgUnauthAttr, dwFlags, dwInnerContentType;
+    int32_t cbSize, dwMsgEncodingType; intptr_t pSigningCert; ALGORITHM HashAlgorithm;
+    void *pvHashAuxInfo; int32_t cMsgCert; intptr_t *rgpMsgCert; int32_t cMsgCrl; void *rgpMsgCrl;
+    int32_t cAuthAttr; void *rgAuthAttr; int32_t cUnauthAttr; void *rgUnauthAttr;
+    int32_t dwFlags, dwInnerContentType;
 } SIGN_PARA;
 typedef struct {
     int32_t cbSize, dwMsgAndCertEncodingType; intptr_t hCryptProv, pfnGetSignerCertificate, pvGetArg;
@@ -87,7 +86,6 @@ typedef struct slot {
 } slot;
 
 #define MAX_SLOTS 8192
-#define REGION (MAX_SLOTS * sizeof(slot))
 static slot *slots;
 
 /* RC4 is in OpenSSL's legacy provider; loading one provider by name unloads the default. */
@@ -102,12 +100,7 @@ static int fail(int code) {
 }
 
 static slot *slot_new(int kind) {
-    /* An address below 2 GB, asked for as a hint (MAP_32BIT is on x86-64 alone). */
-    for (uintptr_t at = 0x10000000; !slots && at < 0x80000000u; at += 0x10000000) {
-        void *p = mmap((void *)at, REGION, PROT_READ | PROT_WRITE, MAP_PRIVATE | MAP_ANONYMOUS, -1, 0);
-        if (p != MAP_FAILED && (uintptr_t)p + REGION <= 0x80000000u) slots = p;
-        else if (p != MAP_FAILED) munmap(p, REGION);
-    }
+    if (!slots) slots = calloc(MAX_SLOTS, sizeof(slot));
     for (int i = 0; slots && i < MAX_SLOTS; i++)
         if (slots[i].kind == FREE) {
             memset(&slots[i], 0, sizeof(slot));
@@ -323,7 +316,7 @@ static int mac_ok(PKCS12 *p12, const char *pass) {
            fail(ERROR_INVALID_PASSWORD);
 }
 
-int64_t CertOpenSystemStoreA(intptr_t hProv, const char *szSubsystemProtocol) {
+intptr_t CertOpenSystemStoreA(intptr_t hProv, const char *szSubsystemProtocol) {
     slot *s = slot_new(STORE);
     if (!s) return 0;
     s->dir = store_dir(szSubsystemProtocol);
@@ -377,8 +370,8 @@ int CertUnregisterSystemStore(intptr_t pvSystemStore, int32_t dwFlags) {
 
 /* Finds by subject text (a case-blind part of one of its values), the find type clsCert uses;
  * clsCert names the wide-text type but passes ANSI text, which is what is read. */
-int64_t CertFindCertificateInStore(int64_t hCertStore, int64_t dwCertEncodingType, int64_t dwFindFlags,
-                                   int64_t dwFindType, const char *pvFindPara, int64_t pPrevCertContext) {
+intptr_t CertFindCertificateInStore(intptr_t hCertStore, int32_t dwCertEncodingType, int32_t dwFindFlags,
+                                    int32_t dwFindType, const char *pvFindPara, intptr_t pPrevCertContext) {
     slot *s = slot_of(hCertStore, STORE), *prev = pPrevCertContext ? slot_of(pPrevCertContext, CONTEXT) : NULL;
     if (!s || (pPrevCertContext && !prev)) return 0;
     if (dwFindType != CERT_FIND_SUBJECT_STR_A && dwFindType != CERT_FIND_SUBJECT_STR_W) return fail(E_INVALIDARG);
@@ -472,10 +465,10 @@ int CertAddSerializedElementToStore(intptr_t hCertStore, const uint8_t *pbElemen
     return fail(CRYPT_E_ASN1_BADTAG);
 }
 
-int64_t CryptEncryptMessage(ENCRYPT_PARA para, int32_t cRecipientCert, intptr_t *rgpRecipientCert,
+int64_t CryptEncryptMessage(const ENCRYPT_PARA *para, int32_t cRecipientCert, intptr_t *rgpRecipientCert,
                             const uint8_t *pbToBeEncrypted, int32_t cbToBeEncrypted,
                             uint8_t *pbEncryptedBlob, int32_t *pcbEncryptedBlob) {
-    const EVP_CIPHER *cipher = EVP_get_cipherbynid(OBJ_txt2nid(para.ContentEncryptionAlgorithm.pszObjId));
+    const EVP_CIPHER *cipher = EVP_get_cipherbynid(OBJ_txt2nid(para->ContentEncryptionAlgorithm.pszObjId));
     STACK_OF(X509) *to = sk_X509_new_null();
     int ok = cipher ? 1 : fail(CRYPT_E_UNKNOWN_ALGO);
     for (int i = 0; ok && i < cRecipientCert; i++) {
@@ -492,14 +485,14 @@ int64_t CryptEncryptMessage(ENCRYPT_PARA para, int32_t cRecipientCert, intptr_t 
 }
 
 /* Decrypts with the first certificate of the given stores that has its key and is a recipient. */
-int64_t CryptDecryptMessage(DECRYPT_PARA para, const uint8_t *pbEncryptedBlob, int32_t cbEncryptedBlob,
+int64_t CryptDecryptMessage(const DECRYPT_PARA *para, const uint8_t *pbEncryptedBlob, int32_t cbEncryptedBlob,
                             uint8_t *pbDecrypted, int32_t *pcbDecrypted, intptr_t ppXchgCert) {
     const unsigned char *p = pbEncryptedBlob;
     PKCS7 *p7 = d2i_PKCS7(NULL, &p, cbEncryptedBlob);
     int ok = -1;
     if (!p7) return fail(CRYPT_E_ASN1_BADTAG);
-    for (int i = 0; ok < 0 && i < para.cCertStore; i++) {
-        slot *s = slot_of(para.rghCertStore[i], STORE);
+    for (int i = 0; ok < 0 && i < para->cCertStore; i++) {
+        slot *s = slot_of(para->rghCertStore[i], STORE);
         for (slot *c = s ? s->next : NULL; ok < 0 && c; c = c->next) {
             BIO *out = BIO_new(BIO_s_mem());
             if (c->key && PKCS7_decrypt(p7, c->key, c->x509, out, PKCS7_BINARY))
@@ -511,24 +504,25 @@ int64_t CryptDecryptMessage(DECRYPT_PARA para, const uint8_t *pbEncryptedBlob, i
     return ok < 0 ? fail(CRYPT_E_NO_DECRYPT_CERT) : ok;
 }
 
-/* The message holds the one piece of data that rgpbToBeSigned is, and the signer's certificate
- * when cMsgCert is not 0: rgpMsgCert, like rgAuthAttr, is an Integer that cannot hold a 64-bit
- * address, so it is not read, and no authenticated attributes are put in. */
-int64_t CryptSignMessage(SIGN_PARA para, int32_t fDetachedSignature, int32_t cToBeSigned,
+/* The message holds the one piece of data that rgpbToBeSigned is, and the certificates of
+ * rgpMsgCert; no authenticated attributes are put in (clsCert passes none). */
+int64_t CryptSignMessage(const SIGN_PARA *para, int32_t fDetachedSignature, int32_t cToBeSigned,
                          const uint8_t *rgpbToBeSigned, int32_t rgcbToBeSigned,
                          uint8_t *pbSignedBlob, int32_t *pcbSignedBlob) {
-    slot *c = slot_of((uintptr_t)(uint32_t)para.pSigningCert, CONTEXT);
-    const EVP_MD *md = EVP_get_digestbynid(OBJ_txt2nid(para.HashAlgorithm.pszObjId));
-    int flags = PKCS7_BINARY | PKCS7_NOATTR | (fDetachedSignature ? PKCS7_DETACHED : 0) |
-                (para.cMsgCert ? 0 : PKCS7_NOCERTS);
+    slot *c = slot_of(para->pSigningCert, CONTEXT);
+    const EVP_MD *md = EVP_get_digestbynid(OBJ_txt2nid(para->HashAlgorithm.pszObjId));
+    int flags = PKCS7_BINARY | PKCS7_NOATTR | PKCS7_NOCERTS | (fDetachedSignature ? PKCS7_DETACHED : 0);
     if (!c) return 0;
     if (!c->key) return fail(CRYPT_E_NO_KEY_PROPERTY);
     if (!md) return fail(CRYPT_E_UNKNOWN_ALGO);
     BIO *in = BIO_new_mem_buf(cToBeSigned ? rgpbToBeSigned : (const uint8_t *)"", cToBeSigned ? rgcbToBeSigned : 0);
     PKCS7 *p7 = PKCS7_sign(NULL, NULL, NULL, NULL, flags | PKCS7_PARTIAL);
-    int ok = p7 && PKCS7_sign_add_signer(p7, c->x509, c->key, md, flags) && PKCS7_final(p7, in, flags)
-                 ? give_p7(p7, pbSignedBlob, pcbSignedBlob)
-                 : fail(NTE_BAD_SIGNATURE);
+    int ok = p7 && PKCS7_sign_add_signer(p7, c->x509, c->key, md, flags);
+    for (int i = 0; ok && i < para->cMsgCert; i++) {
+        slot *m = slot_of(para->rgpMsgCert[i], CONTEXT);
+        ok = m && PKCS7_add_certificate(p7, m->x509);
+    }
+    ok = ok && PKCS7_final(p7, in, flags) ? give_p7(p7, pbSignedBlob, pcbSignedBlob) : fail(NTE_BAD_SIGNATURE);
     PKCS7_free(p7);
     BIO_free(in);
     return ok;
@@ -536,7 +530,7 @@ int64_t CryptSignMessage(SIGN_PARA para, int32_t fDetachedSignature, int32_t cTo
 
 /* Checks each signature with the certificate that the message carries (not its chain) and
  * gives the content. */
-int64_t CryptVerifyMessageSignature(VERIFY_PARA para, int32_t dwSignerIndex, const uint8_t *pbSignedBlob,
+int64_t CryptVerifyMessageSignature(const VERIFY_PARA *para, int32_t dwSignerIndex, const uint8_t *pbSignedBlob,
                                     int32_t cbSignedBlob, uint8_t *pbDecoded, int32_t *pcbDecoded,
                                     intptr_t ppSignerCert) {
     const unsigned char *p = pbSignedBlob;
@@ -567,7 +561,7 @@ int64_t PFXVerifyPassword(DATA_BLOB *pPfx, int64_t szPassword, int32_t dwFlags) 
 }
 
 /* A memory store with the PFX's certificates, the first with its private key. */
-int64_t PFXImportCertStore(DATA_BLOB *pPfx, intptr_t szPassword, intptr_t dwFlags) {
+intptr_t PFXImportCertStore(DATA_BLOB *pPfx, intptr_t szPassword, intptr_t dwFlags) {
     PKCS12 *p12 = pfx_of(pPfx);
     char *pass = utf8((const uint16_t *)szPassword);
     EVP_PKEY *key = NULL;

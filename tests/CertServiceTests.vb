@@ -36,7 +36,9 @@ Public Class CertServiceTests
     <Fact>
     Sub ChecksPfxBlobsAndTheirPasswords()
         Dim FileName As String = PfxFile()
-        Assert.True(Cert.PFXIsBlob(FileName), Cert.oErrorCode)
+        Using OpenElsewhere As FileStream = File.OpenRead(FileName)
+            Assert.True(Cert.PFXIsBlob(FileName), Cert.oErrorCode)
+        End Using
         Assert.True(Cert.PFXIsBlobHex(PfxHex), Cert.oErrorCode)
         Assert.False(Cert.PFXIsBlobHex(CertTests.TestCertHex))
         Assert.StartsWith("PFXIsBlob-PFSIsPFXBlobHex Error=", Cert.oErrorCode)
@@ -133,7 +135,7 @@ Public Class CertServiceTests
         Assert.Equal("", Cert.oErrorCode)
         Dim Store As IntPtr = Cert.OpenMemoryStore()
         Assert.Equal(IntPtr.Zero, Cert.FindCert(Store, Signer))
-        Assert.True(Cert.SetCertSerialToStore(Store, Serialized), Cert.oErrorCode)
+        Assert.True(Cert.SetCertSerialToStore(Store, Serialized.ToLower()), Cert.oErrorCode)
         Assert.Equal(Expected.SerialNumber, Cert.GetCertSerialNumber(Cert.FindCert(Store, Signer)))
         Assert.False(Cert.SetCertSerialToStore(Store, "0102"))
         Assert.StartsWith("SetCertSerialToStore-CertAddSerializedElementToStore Error=", Cert.oErrorCode)
@@ -143,9 +145,10 @@ Public Class CertServiceTests
     Sub EncryptsToACertificateAndDecryptsWithItsKey()
         Dim Store As IntPtr
         Dim Context As IntPtr = SignerContext(Store)
-        Assert.True(Cert.EncryptMessage(Context, "PIN 1234"), Cert.oErrorCode)
+        Assert.True(Cert.EncryptMessage(Context, "密碼 1234"), Cert.oErrorCode)
+        Assert.Contains("060960864801650304012A", Cert.oEncryptMessage) ' AES-256-CBC
         Assert.True(Cert.DecryptMessage(Store, Cert.oEncryptMessage), Cert.oErrorCode)
-        Assert.Equal("PIN 1234", Cert.oDecryptMessage)
+        Assert.Equal("密碼 1234", Cert.oDecryptMessage)
         Dim WithoutKey As IntPtr = Cert.OpenMemoryStore()
         Cert.SetCertSerialToStore(WithoutKey, Cert.GetCertSerialFromContext(Context))
         Assert.False(Cert.DecryptMessage(WithoutKey, Cert.oEncryptMessage))
@@ -155,9 +158,10 @@ Public Class CertServiceTests
     <Fact>
     Sub SignsAMessageThatVerifiesUntilItIsChanged()
         Dim Context As IntPtr = SignerContext()
-        Assert.True(Cert.SignMessage(Context, "sign me"), Cert.oErrorCode)
+        Assert.True(Cert.SignMessage(Context, "簽 sign me"), Cert.oErrorCode)
         Dim Signed As String = Cert.oSignMessage
-        Assert.Contains(Cert.BytesToHex(Cert.EncodingGetBytes("sign me")), Signed)
+        Assert.Contains(Cert.BytesToHex(Cert.EncodingGetBytes("簽 sign me")), Signed)
+        Assert.Contains("0609608648016503040201", Signed) ' SHA-256
         Assert.Contains(Cert.BytesToHex(Expected.RawData), Signed)
         Assert.True(Cert.VerifyMessage(Signed), Cert.oErrorCode)
         Assert.False(Cert.VerifyMessage(Signed.Replace(Cert.BytesToHex(Cert.EncodingGetBytes("sign me")), Cert.BytesToHex(Cert.EncodingGetBytes("sign my")))))

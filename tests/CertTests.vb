@@ -46,7 +46,7 @@ Public Class CertTests
                       "sslcert ipport=127.0.0.1:8443 certstorename=Root certhash=b92c46a8413f55aa7f7bc3af7c1cf395b5aad9c9 appid={" & AppId & "}"},
                      File.ReadAllLines(State))
         Dim Before As Integer = LogText().Length
-        SSL.AddCertBinding()
+        Assert.False(SSL.AddCertBinding())
         Assert.Contains("Cert Binding Fail", LogText().Substring(Before))
         Assert.True(SSL.DeleteCertBinding())
         Assert.Empty(File.ReadAllLines(State))
@@ -61,7 +61,7 @@ Public Class CertTests
         Store.Close()
         Dim SSL As New clsSSL
         Dim Before As Integer = LogText().Length
-        SSL.AddCertBinding()
+        Assert.False(SSL.AddCertBinding())
         Assert.Contains("Cert Binding Fail SSL 憑證新增失敗，錯誤: 1312", LogText().Substring(Before))
         Assert.Equal({"urlacl url=http://*:8081/ user=everyone"}, File.ReadAllLines(State))
     End Sub

@@ -35,11 +35,11 @@ Public Class ConversionTests
     <InlineData(SHOW_AS_CARD_PRESENCE, False, "02", "card is present")>
     <InlineData(SHOW_AS_CARD_PRESENCE, False, "03", "unknown")>
     <InlineData(SHOW_ACTUAL_BYTES, False, "01 02 03", "3 2 1")>
-    <InlineData(SHOW_AS_IFD_VERSION, False, "34 12 05 01", "1.5.1234")>
-    <InlineData(SHOW_AS_DWORD, False, "34 12 00 00", "0x00001234")>
+    <InlineData(SHOW_AS_IFD_VERSION, False, "CD AB 0A 01", "1.A.ABCD")>
+    <InlineData(SHOW_AS_DWORD, False, "E5 01 00 00", "0x000001E5")>
     <InlineData(SHOW_AS_CURRENT_PROTOCOL, False, "02 00 00 00", "T=1")>
     <InlineData(SHOW_AS_PROTOCOL_TYPES, False, "03 00 00 00", "T=0 Supported, T=1 Supported")>
-    <InlineData(SHOW_AS_CHANNEL_ID, False, "01 00 20 00", "USB, device number 1")>
+    <InlineData(SHOW_AS_CHANNEL_ID, False, "0A 00 20 00", "USB, device number A")>
     <InlineData(SHOW_AS_ERROR_ENCODING, False, "01", "CRC (cyclical redundancy check)")>
     <InlineData(SHOW_AS_MECH, False, "01 00 00 00", "Card swallowing [YES] Card ejection [NO] Card capture [NO]")>
     <InlineData(SHOW_AS_MECH, False, "06 00 00 00", "Card swallowing [NO] Card ejection [YES] Card capture [YES]")>

@@ -53,6 +53,8 @@ Public Class clsCert
     ' RSA OIDs
     Const szOID_RSA_MD5 = "1.2.840.113549.2.5"
     Const szOID_RSA_RC4 = "1.2.840.113549.3.4"
+    Const szOID_NIST_AES256_CBC = "2.16.840.1.101.3.4.1.42"
+    Const szOID_NIST_sha256 = "2.16.840.1.101.3.4.2.1"
 
     ' error codes
     Const ERROR_MORE_DATA As Long = 234&
@@ -79,6 +81,7 @@ Public Class clsCert
     Private mDecryptMessage As String
     Private mSignMessage As String
     Private mErrorCode As String
+    Private mPins As New List(Of GCHandle)
 
     ' From Advapi32.dll 
     Private Declare Function CryptAcquireContextA Lib "Advapi32.dll" ( _
@@ -94,29 +97,29 @@ Public Class clsCert
     Private Declare Function CertOpenStore Lib "Crypt32.dll" (ByVal lpszStoreProvider As IntPtr, ByVal dwMsgAndCertEncodingType As Integer, ByVal hCryptProv As IntPtr, ByVal dwFlags As Integer, ByVal pvPara As IntPtr) As IntPtr
     Private Declare Function CryptReleaseContext Lib "Advapi32.dll" (ByRef hProv As IntPtr, ByVal dwFlags As Integer) As Boolean
     Private Declare Function CertOpenSystemStoreA Lib "Crypt32.dll" (ByVal hProv As IntPtr, _
-    <MarshalAs(UnmanagedType.VBByRefStr)> ByRef szSubsystemProtocol As String) As Long
+    <MarshalAs(UnmanagedType.VBByRefStr)> ByRef szSubsystemProtocol As String) As IntPtr
     Private Declare Function CertCloseStore Lib "Crypt32.dll" (ByVal hCertStore As IntPtr, ByVal dwFlags As Integer) As Long
     Public Declare Function CertFindCertificateInStore Lib "Crypt32.dll" ( _
-        ByVal hCertStore As Long, _
-        ByVal dwCertEncodingType As Long, _
-        ByVal dwFindFlags As Long, _
-        ByVal dwFindType As Long, _
+        ByVal hCertStore As IntPtr, _
+        ByVal dwCertEncodingType As Integer, _
+        ByVal dwFindFlags As Integer, _
+        ByVal dwFindType As Integer, _
     <MarshalAs(UnmanagedType.VBByRefStr)> ByRef pvFindPara As String, _
-        ByVal pPrevCertContext As Long) As Long
+        ByVal pPrevCertContext As IntPtr) As IntPtr
     Public Declare Function CertFreeCertificateContext Lib "Crypt32.dll" (ByVal hCertContext As IntPtr) As Long
     Public Declare Function CertSerializeCertificateStoreElement Lib "Crypt32.dll" (ByVal pCertContext As Long, ByVal dwFlags As Long, ByVal pbElement() As Byte, ByRef pcbElement As Long) As Long
-    Public Declare Function CryptEncryptMessage Lib "Crypt32.dll" (ByVal pEncryptPara As CRYPT_ENCRYPT_MESSAGE_PARA, ByVal cRecipientCert As Integer, ByRef rgpRecipientCert As IntPtr, ByVal pbToBeEncrypted() As Byte, ByVal cbToBeEncrypted As Integer, ByVal pbEncryptedBlob() As Byte, ByRef pcbEncryptedBlob As Integer) As Long
-    Public Declare Function CryptDecryptMessage Lib "Crypt32.dll" (ByVal pDecryptPara As CRYPT_DECRYPT_MESSAGE_PARA, ByVal pbEncryptedBlob() As Byte, ByVal cbEncryptedBlob As Integer, ByVal pbDecrypted() As Byte, ByVal pcbDecrypted As Integer, ByVal ppXchgCert As IntPtr) As Long
+    Public Declare Function CryptEncryptMessage Lib "Crypt32.dll" (ByRef pEncryptPara As CRYPT_ENCRYPT_MESSAGE_PARA, ByVal cRecipientCert As Integer, ByRef rgpRecipientCert As IntPtr, ByVal pbToBeEncrypted() As Byte, ByVal cbToBeEncrypted As Integer, ByVal pbEncryptedBlob() As Byte, ByRef pcbEncryptedBlob As Integer) As Long
+    Public Declare Function CryptDecryptMessage Lib "Crypt32.dll" (ByRef pDecryptPara As CRYPT_DECRYPT_MESSAGE_PARA, ByVal pbEncryptedBlob() As Byte, ByVal cbEncryptedBlob As Integer, ByVal pbDecrypted() As Byte, ByRef pcbDecrypted As Integer, ByVal ppXchgCert As IntPtr) As Long
     Public Declare Function CryptDecryptMessageA Lib "Crypt32.dll" Alias _
-        "CryptDecryptMessage" (ByVal pDecryptPara As CRYPT_DECRYPT_MESSAGE_PARA, _
+        "CryptDecryptMessage" (ByRef pDecryptPara As CRYPT_DECRYPT_MESSAGE_PARA, _
          ByVal pbEncryptedBlob() As Byte, ByVal cbEncryptedBlob As Integer, _
          ByVal pbDecrypted() As Byte, ByRef pcbDecrypted As Integer, _
          ByVal ppXchgCert As IntPtr) As Long
-    Public Declare Function CryptSignMessage Lib "Crypt32.dll" (ByVal pSignPara As CRYPT_SIGN_MESSAGE_PARA, ByVal fDetachedSignature As Integer, ByVal cToBeSigned As Integer, ByVal rgpbToBeSigned() As Byte, ByVal rgcbToBeSigned As Integer, ByVal pbSignedBlob() As Byte, ByRef pcbSignedBlob As Integer) As Long
-    Public Declare Function CryptVerifyMessageSignature Lib "Crypt32.dll" (ByVal pVerifyPara As CRYPT_VERIFY_MESSAGE_PARA, ByVal dwSignerIndex As Integer, ByVal pbSignedBlob() As Byte, ByVal cbSignedBlob As Integer, ByVal pbDecoded() As Byte, ByRef pcbDecoded As Integer, ByVal ppSignerCert As IntPtr) As Long
+    Public Declare Function CryptSignMessage Lib "Crypt32.dll" (ByRef pSignPara As CRYPT_SIGN_MESSAGE_PARA, ByVal fDetachedSignature As Integer, ByVal cToBeSigned As Integer, ByVal rgpbToBeSigned() As Byte, ByVal rgcbToBeSigned As Integer, ByVal pbSignedBlob() As Byte, ByRef pcbSignedBlob As Integer) As Long
+    Public Declare Function CryptVerifyMessageSignature Lib "Crypt32.dll" (ByRef pVerifyPara As CRYPT_VERIFY_MESSAGE_PARA, ByVal dwSignerIndex As Integer, ByVal pbSignedBlob() As Byte, ByVal cbSignedBlob As Integer, ByVal pbDecoded() As Byte, ByRef pcbDecoded As Integer, ByVal ppSignerCert As IntPtr) As Long
     Public Declare Function PFXIsPFXBlob Lib "Crypt32.dll" (ByRef pPfx As CRYPT_DATA_BLOB) As Long
     Public Declare Function PFXVerifyPassword Lib "Crypt32.dll" (ByRef pPfx As CRYPT_DATA_BLOB, ByVal szPassword As Long, ByVal dwFlags As Integer) As Long
-    Public Declare Function PFXImportCertStore Lib "Crypt32.dll" (ByRef pPfx As CRYPT_DATA_BLOB, ByVal szPassword As IntPtr, ByVal dwFlags As IntPtr) As Long
+    Public Declare Function PFXImportCertStore Lib "Crypt32.dll" (ByRef pPfx As CRYPT_DATA_BLOB, ByVal szPassword As IntPtr, ByVal dwFlags As IntPtr) As IntPtr
     Public Declare Function PFXExportCertStoreEx Lib "Crypt32.dll" (ByVal hStore As IntPtr, ByRef pPFX As CRYPT_DATA_BLOB, ByVal szPassword As Long, ByVal pvPara As IntPtr, ByVal dwFlags As Integer) As Long
 
     'CertStoreAPI
@@ -193,16 +196,16 @@ Public Class clsCert
     Public Structure CRYPT_ENCRYPT_MESSAGE_PARA
         Dim cbSize As Integer
         Dim dwMsgEncodingType As Integer
-        Dim hCryptProv As Integer
+        Dim hCryptProv As IntPtr
         Dim ContentEncryptionAlgorithm As CRYPT_ALGORITHM_IDENTIFIER
-        Dim pvEncryptionAuxInfo As Integer
+        Dim pvEncryptionAuxInfo As IntPtr
         Dim dwFlags As Integer
         Dim dwInnerContentType As Integer
     End Structure
 
     Public Structure CRYPT_INTEGER_BLOB
         Dim cbData As Integer
-        Dim pbData As Integer
+        Dim pbData As IntPtr
     End Structure
 
     Public Structure CRYPT_KEY_PROV_INFO
@@ -218,17 +221,17 @@ Public Class clsCert
     Public Structure CRYPT_SIGN_MESSAGE_PARA
         Dim cbSize As Integer
         Dim dwMsgEncodingType As Integer
-        Dim pSigningCert As Integer
+        Dim pSigningCert As IntPtr
         Dim HashAlgorithm As CRYPT_ALGORITHM_IDENTIFIER
-        Dim pvHashAuxInfo As Integer
+        Dim pvHashAuxInfo As IntPtr
         Dim cMsgCert As Integer
-        Dim rgpMsgCert As Integer
+        Dim rgpMsgCert As IntPtr
         Dim cMsgCrl As Integer
-        Dim rgpMsgCrl As Integer
+        Dim rgpMsgCrl As IntPtr
         Dim cAuthAttr As Integer
-        Dim rgAuthAttr As Integer
+        Dim rgAuthAttr As IntPtr
         Dim cUnauthAttr As Integer
-        Dim rgUnauthAttr As Integer
+        Dim rgUnauthAttr As IntPtr
         Dim dwFlags As Integer
         Dim dwInnerContentType As Integer
     End Structure
@@ -353,6 +356,7 @@ err_handle:
             bt = False
             mErrorCode = mRoutine + "RemoveStore Error=" + ex.Message
         End Try
+        FreePins()
         Return bt
     End Function
 
@@ -751,12 +755,12 @@ err_handle:
 
             EncryptParam.dwMsgEncodingType = PKCS_7_ASN_ENCODING Or X509_ASN_ENCODING
             EncryptParam.hCryptProv = hCryptProv
-            EncryptParam.ContentEncryptionAlgorithm.pszObjId = szOID_RSA_RC4
+            EncryptParam.ContentEncryptionAlgorithm.pszObjId = szOID_NIST_AES256_CBC
             EncryptParam.cbSize = Marshal.SizeOf(EncryptParam)
 
             FromStr = iMsg
             pbIn = EncodingGetBytes(FromStr)
-            pcbIn = Len(FromStr)
+            pcbIn = pbIn.Length
 
             cbOut = 0
             lRet = CryptEncryptMessage(EncryptParam, 1, rgpb(0), pbIn, pcbIn, Nothing, cbOut)
@@ -829,6 +833,8 @@ err_handle:
         Catch ex As Exception
             mErrorCode = mRoutine + "CryptDecryptMessage Error=" + ex.Message
             GoTo err_handle
+        Finally
+            FreePins()
         End Try
         Return True
 err_handle:
@@ -855,11 +861,11 @@ err_handle:
         Dim FromStr As String
         FromStr = iMsg
         pbIn = EncodingGetBytes(FromStr)
-        cbIn = Len(FromStr)
+        cbIn = pbIn.Length
 
         SignParam.dwMsgEncodingType = X509_ASN_ENCODING Or PKCS_7_ASN_ENCODING
         SignParam.pSigningCert = iCertContext
-        SignParam.HashAlgorithm.pszObjId = szOID_RSA_MD5
+        SignParam.HashAlgorithm.pszObjId = szOID_NIST_sha256
         SignParam.pvHashAuxInfo = 0
         SignParam.cMsgCert = 1
         rgpb(0) = iCertContext
@@ -889,8 +895,10 @@ err_handle:
         End If
         ctx = BytesToHex(pbOut)
         mSignMessage = ctx
+        FreePins()
         Return True
 err_handle:
+        FreePins()
 
 
         Return False
@@ -971,6 +979,7 @@ err_handle:
             mErrorCode = mRoutine + "PFXIsBlob Error=" + ex.Message
             bt = False
         End Try
+        FreePins()
         Return bt
     End Function
 
@@ -997,6 +1006,7 @@ err_handle:
             mErrorCode = mRoutine + "PFXIsBlobHex Error=" + ex.Message
             bt = False
         End Try
+        FreePins()
         Return bt
     End Function
 
@@ -1026,6 +1036,7 @@ err_handle:
             mErrorCode = mRoutine + "VerifyPFXPassword Error=" + ex.Message
             bt = False
         End Try
+        FreePins()
         Return bt
     End Function
 
@@ -1055,6 +1066,7 @@ err_handle:
             mErrorCode = mRoutine + " ImportPFXCert Error=" + ex.Message
             lRet = 0
         End Try
+        FreePins()
         Return certStore
     End Function
 
@@ -1084,6 +1096,7 @@ err_handle:
             mErrorCode = mRoutine + " ImportPFXCert Error=" + ex.Message
             lRet = 0
         End Try
+        FreePins()
         Return certStore
     End Function
 
@@ -1113,6 +1126,7 @@ err_handle:
             mErrorCode = mRoutine + " ImportPFXCertHex Error=" + ex.Message
             lRet = 0
         End Try
+        FreePins()
         Return certStore
     End Function
 
@@ -1153,6 +1167,8 @@ err_handle:
         Catch ex As Exception
             mErrorCode = mRoutine + "ExportPFXCert Error=" + ex.Message
             Return Nothing
+        Finally
+            FreePins()
         End Try
 
         Return result
@@ -1306,7 +1322,7 @@ err_handle:
         Dim i As Double
         For i = 1 To Len(HexString)
             Select Case Mid$(HexString, CInt(i), 1)
-                Case "1", "2", "3", "4", "5", "6", "7", "8", "9", "0", "A", "B", "C", "D", "E", "F" 'Avoid anything that is not allowed.
+                Case "1", "2", "3", "4", "5", "6", "7", "8", "9", "0", "A", "B", "C", "D", "E", "F", "a", "b", "c", "d", "e", "f" 'Avoid anything that is not allowed.
                 Case Else
                     GoTo FunctionEnd
             End Select
@@ -1340,23 +1356,30 @@ FunctionEnd:
     End Function
 
     Public Function GetFileBytes(ByVal ifilename As String) As Byte()
-        Dim iohand As Stream
-        iohand = New FileStream(ifilename, FileMode.Open)
-        Dim nLen As Integer
-        nLen = iohand.Length
-        Dim filebuf(nLen - 1) As Byte
-        iohand.Seek(0, SeekOrigin.Begin)
-        iohand.Read(filebuf, 0, nLen)
-        iohand.Close()
-        Return filebuf
+        Using iohand As Stream = New FileStream(ifilename, FileMode.Open, FileAccess.Read)
+            Dim nLen As Integer
+            nLen = iohand.Length
+            Dim filebuf(nLen - 1) As Byte
+            iohand.Seek(0, SeekOrigin.Begin)
+            iohand.Read(filebuf, 0, nLen)
+            Return filebuf
+        End Using
     End Function
 
+    ' The object stays pinned until FreePins, which each caller runs after its native calls.
     Private Function VarPtr(ByVal e As Object) As IntPtr
         Dim gc As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
         Dim addr As IntPtr = gc.AddrOfPinnedObject()
-        gc.Free()
+        mPins.Add(gc)
         Return addr
     End Function
+
+    Private Sub FreePins()
+        For Each gc As GCHandle In mPins
+            gc.Free()
+        Next
+        mPins.Clear()
+    End Sub
 
     Private Function CertFromContext(ByVal iCertContext As IntPtr) As X509Certificate2
         Dim ctx As CERT_CONTEXT = Marshal.PtrToStructure(iCertContext, GetType(CERT_CONTEXT))
