@@ -8,8 +8,9 @@
  * certificate in it. On failure errno is the Windows error code.
  *
  * Certificate contexts are CERT_CONTEXT structures in clsCert's layout (pCertInfo stays NULL: no
- * caller reads it). They and the stores lie in one region of slots. A memory store lives in memory. System store N is the folder that
- * Mono's X509Store(N, StoreLocation.CurrentUser) uses ($XDG_CONFIG_HOME or $HOME/.config, then
+ * caller reads it). They and the stores are slots of one array, which handles are checked
+ * against. A memory store lives in memory. System store N is the folder that Mono's
+ * X509Store(N, StoreLocation.CurrentUser) uses ($XDG_CONFIG_HOME or $HOME/.config, then
  * .mono/certs/N, with Root in Trust), one DER file a certificate under Mono's file name; a
  * certificate's private key is kept beside it in a PEM file of the same name ending in .key. The
  * folder is read when the store is opened, and every change is written to it at once.
