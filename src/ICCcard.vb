@@ -187,10 +187,9 @@ Err:
         If reader_is_connected = True And PublicWork.context_handle <> 0 Then
             PublicWork.card_handle = 0
             currently_active_protocol = -1
-            ' Opens an exclusive connection (share mode 1) that allows T=0 or T=1 (3). It connects
-            ' to iCardReaderName; the listed readers only decide whether a connection is
-            ' attempted.
-            ErrorCode = modICCWinCard.SCardConnect(PublicWork.context_handle, current_reader_name, 1, 3, PublicWork.card_handle, 3)
+            ' Opens an exclusive connection that allows T=0 or T=1. It connects to iCardReaderName;
+            ' the listed readers only decide whether a connection is attempted.
+            ErrorCode = modICCWinCard.SCardConnect(PublicWork.context_handle, current_reader_name, SCARD_SHARE_EXCLUSIVE, SCARD_PROTOCOL_Tx, PublicWork.card_handle, 3)
             If ErrorCode <> 0 Then
 
                 If strCheck = "Y" Then
@@ -226,10 +225,9 @@ Err:
         If reader_is_connected = True And PublicWork.context_handle <> 0 Then
             PublicWork.card_handle = 0
             currently_active_protocol = -1
-            ' Share mode 3 is SCARD_SHARE_DIRECT with no protocol, so SCardStatus can run with or
-            ' without a card inserted. A failure here sets no oErrorCode; only CardConnectFlag
-            ' shows it.
-            ErrorCode = modICCWinCard.SCardConnect(PublicWork.context_handle, current_reader_name, 3, 0, PublicWork.card_handle, currently_active_protocol)
+            ' SCARD_SHARE_DIRECT with no protocol lets SCardStatus run with or without a card
+            ' inserted. A failure here sets no oErrorCode; only CardConnectFlag shows it.
+            ErrorCode = modICCWinCard.SCardConnect(PublicWork.context_handle, current_reader_name, SCARD_SHARE_DIRECT, SCARD_PROTOCOL_UNDEFINED, PublicWork.card_handle, currently_active_protocol)
             If ErrorCode <> 0 Then
 
                 If strCheck = "Y" Then
@@ -281,23 +279,23 @@ Err:
         If Len(oErrorCode) > 0 Then
             Return Icc_Status
         End If
-        ATRLen = 255
+        ATRLen = DEFAULT_BUFFER_SIZE
         Dim ATRLen1 As Long
-        ATRLen1 = 255
+        ATRLen1 = DEFAULT_BUFFER_SIZE
         ATR = Space(ATRLen) & vbNullChar
 
         StatusResult = modICCWinCard.SCardStatus(PublicWork.card_handle, ATR, ATRLen, StatusCode, protocol, atr_array, ATRLen1)
         If StatusResult = 0 Then
-            ' The card was unpowered above, so an inserted card reports state 3. States 3, 5 and 6
-            ' count as a card in the reader.
+            ' The card was unpowered above, so an inserted card reports SCARD_SWALLOWED. It,
+            ' SCARD_NEGOTIABLE and SCARD_SPECIFIC count as a card in the reader.
             Select Case StatusCode
-                Case 1 ' SCARD_ABSENT
+                Case SCARD_ABSENT
                     Icc_Status = "N"
-                Case 3 ' SCARD_SWALLOWED
+                Case SCARD_SWALLOWED
                     Icc_Status = "Y"
-                Case 6 ' SCARD_SPECIFIC
+                Case SCARD_SPECIFIC
                     Icc_Status = "Y"
-                Case 5 ' SCARD_NEGOTIABLE
+                Case SCARD_NEGOTIABLE
                     Icc_Status = "Y"
                 Case Else
                     Icc_Status = ""
@@ -318,9 +316,8 @@ Err:
 
         If PublicWork.card_handle <> 0 Then
             ErrorCode = modICCWinCard.SCardCancel(PublicWork.context_handle)
-            ' Disposition 1 resets the card (SCARD_RESET_CARD), whereas DisconnectCard unpowers
-            ' it.
-            ErrorCode = modICCWinCard.SCardDisconnect(PublicWork.card_handle, 1)
+            ' SCARD_RESET_CARD resets the card, whereas DisconnectCard unpowers it.
+            ErrorCode = modICCWinCard.SCardDisconnect(PublicWork.card_handle, SCARD_RESET_CARD)
             If ErrorCode <> 0 Then
                 oErrorCode = "ResetCard-ScardDisconnect Error"
                 Return ""
@@ -362,7 +359,7 @@ Err:
                 CardStatus = GetCardStatus()
                 Flag = 1
                 If Len(oErrorCode) > 0 Then
-                ElseIf CardStatus = 3 Or CardStatus = 6 Then
+                ElseIf CardStatus = SCARD_SWALLOWED Or CardStatus = SCARD_SPECIFIC Then
                 End If
             End If
             I = I + 1
@@ -385,7 +382,7 @@ Err:
             Return ""
         End If
         Dim ReaderCount As Long
-        ReaderCount = 255
+        ReaderCount = DEFAULT_BUFFER_SIZE
         Dim ReaderList As String = Space(ReaderCount)
         Dim i As Integer
         ' Reader names come back separated by nulls in a 255-character buffer, and a longer list
@@ -428,16 +425,14 @@ Err:
         ' EstablishCardReader ends any open card session.
         Call ReleaseContext()
 
-        SCARD_PCI_T0.dwProtocol = 1
+        SCARD_PCI_T0.dwProtocol = SCARD_PROTOCOL_T0
         SCARD_PCI_T0.dbPciLength = Len(SCARD_PCI_T0)
-        SCARD_PCI_T1.dwProtocol = 2
+        SCARD_PCI_T1.dwProtocol = SCARD_PROTOCOL_T1
         SCARD_PCI_T1.dbPciLength = Len(SCARD_PCI_T1)
-        ' SCARD_PROTOCOL_RAW.
-        SCARD_PCI_RAW.dwProtocol = 65536
+        SCARD_PCI_RAW.dwProtocol = SCARD_PROTOCOL_RAW
         SCARD_PCI_RAW.dbPciLength = Len(SCARD_PCI_RAW)
 
-        ' Scope 2 is SCARD_SCOPE_SYSTEM.
-        ErrorCode = modICCWinCard.SCardEstablishContext(2, 0, 0, PublicWork.context_handle)
+        ErrorCode = modICCWinCard.SCardEstablishContext(SCARD_SCOPE_SYSTEM, 0, 0, PublicWork.context_handle)
         If ErrorCode <> 0 Then
             oErrorCode = "EstablishReader-SCardEstablishContext Error"
             Exit Sub
@@ -496,24 +491,24 @@ Err:
         End If
         Dim StatusResult As Long
         Dim ReaderCount As Long
-        ReaderCount = 255
+        ReaderCount = DEFAULT_BUFFER_SIZE
         Dim card_state As Long
         Dim card_protocol As Long
         Dim atr_array As ByteArray
         Dim ATR As String
         Dim atr_len As Long
-        atr_len = 255
+        atr_len = DEFAULT_BUFFER_SIZE
         StatusResult = modICCWinCard.SCardStatus(PublicWork.card_handle, ATR, ReaderCount, card_state, card_protocol, _
                                                atr_array, atr_len)
 
         If StatusResult = 0 Then
             Select Case card_state
-                Case 1 ' SCARD_ABSENT
-                Case 2 ' SCARD_PRESENT
-                Case 3 ' SCARD_SWALLOWED
-                Case 4 ' SCARD_POWERED
-                Case 5 ' SCARD_NEGOTIABLE
-                Case 6 ' SCARD_SPECIFIC
+                Case SCARD_ABSENT
+                Case SCARD_PRESENT
+                Case SCARD_SWALLOWED
+                Case SCARD_POWERED
+                Case SCARD_NEGOTIABLE
+                Case SCARD_SPECIFIC
             End Select
         Else
             oErrorCode = "GetCardStstus-ScardStatus Error"
@@ -529,11 +524,11 @@ Err:
         On Error GoTo Err
         oErrorCode = ""
 
-        ' SCardCancel first ends any blocking call on the context, and disposition 2 unpowers the
-        ' card. Errors are ignored and card_handle is not zeroed.
+        ' SCardCancel first ends any blocking call on the context, and SCARD_UNPOWER_CARD unpowers
+        ' the card. Errors are ignored and card_handle is not zeroed.
         If PublicWork.card_handle <> 0 Then
             ErrorCode = modICCWinCard.SCardCancel(PublicWork.context_handle)
-            ErrorCode = modICCWinCard.SCardDisconnect(PublicWork.card_handle, 2)
+            ErrorCode = modICCWinCard.SCardDisconnect(PublicWork.card_handle, SCARD_UNPOWER_CARD)
         End If
 
         CardConnectFlag = ""
@@ -549,7 +544,7 @@ Err:
 
         If PublicWork.card_handle <> 0 Then
             ErrorCode = modICCWinCard.SCardCancel(PublicWork.context_handle)
-            ErrorCode = modICCWinCard.SCardDisconnect(PublicWork.card_handle, 2)
+            ErrorCode = modICCWinCard.SCardDisconnect(PublicWork.card_handle, SCARD_UNPOWER_CARD)
             If ErrorCode <> 0 Then
                 oErrorCode = "ReleaseContext-ScardDisconnect Error"
             End If
@@ -626,8 +621,8 @@ Err:
         ' callers' SW1 = 144 check (0x90, ISO 7816 success).
         SW1 = 0
         SW2 = 0
-        ' Commands are always framed for T=1 (protocol 2), whatever protocol the card negotiated.
-        sendPci.dwProtocol = 2
+        ' Commands are always framed for T=1, whatever protocol the card negotiated.
+        sendPci.dwProtocol = SCARD_PROTOCOL_T1
         sendPci.dbPciLength = Len(sendPci)
         recvPci.dwProtocol = sendPci.dwProtocol
         recvPci.dbPciLength = Len(recvPci)
