@@ -104,7 +104,7 @@ Public Class ICCCard
     Private CardConnectFlag As String = ""
 
     Private current_reader_name As String
-    Private reader_is_connected As String
+    Private reader_is_connected As Boolean
     Private recvLength As Long
     Private currently_active_protocol As Long
     Private scard_status_result As Long
@@ -144,7 +144,6 @@ Public Class ICCCard
     Public Function GetCardReaderCnt() As String
         On Error GoTo Err
         Dim I As Integer
-        oErrorCode = ""
         oErrorCode = ""
 
         ' Cleared here so that old reader names cannot survive a shorter new list.
@@ -1041,7 +1040,6 @@ Err:
         Dim J As Long
         Dim L As Integer
         Dim wkAPDU() As Byte
-        Dim Haha As Integer
         Dim First As Long
         Dim TransAct As Integer
         TransAct = 0
@@ -1066,7 +1064,6 @@ Err:
         End If
 
         For I = 0 To UBound(wkAPDU) - 1
-            Haha = wkAPDU(I)
             L = wkAPDU(I + 1)
             If L = 0 Then
             Else
