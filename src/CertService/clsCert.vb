@@ -23,9 +23,9 @@ Public Class clsCert
     Const X509_ASN_ENCODING = &H1&
     Const PKCS_7_ASN_ENCODING = &H10000&
     Dim m_KeyContainer As String = "Cert"
-    Dim m_KEYSETm As String = CRYPT_MACHINE_KEYSET
-    Dim m_KEYSET As String = 40
-    Dim m_KEYSETd As String = 48
+    Dim m_KEYSETm As Integer = CRYPT_MACHINE_KEYSET
+    Dim m_KEYSET As Integer = CRYPT_NEWKEYSET Or CRYPT_MACHINE_KEYSET
+    Dim m_KEYSETd As Integer = CRYPT_DELETEKEYSET Or CRYPT_MACHINE_KEYSET
     Dim m_CSP As String = vbNullString
     ' ------------------ Certificate Constants -------------------------
 
@@ -1342,7 +1342,7 @@ FunctionEnd:
         Dim ii As Integer
         For ii = 0 To UBound(strBytes)
             If strBytes(ii) = 0 Then
-                strBytes(ii) = CRYPT_MACHINE_KEYSET
+                strBytes(ii) = Asc(" ")
             End If
         Next
 
