@@ -383,9 +383,6 @@ err_handle:
     Public Function GetCertSerialFromContext(ByVal iCertContext As IntPtr) As String Implements ICertService.GetCertSerialFromContext
         mRoutine = "GetCertSerialFromStore-"
         mErrorCode = ""
-
-        mErrorCode = ""
-        Dim myX509 As X509Certificate2
         Dim lRet As Long
         Dim lSize As Long
         Dim buff() As Byte
@@ -419,7 +416,6 @@ err_handle:
     Public Function SetCertSerialToStore(ByVal iCertStore As IntPtr, ByVal iCertSerial As String) As Boolean Implements ICertService.SetCertSerialToStore
         mRoutine = "SetCertSerialToStore-"
         mErrorCode = ""
-        Dim myX509 As X509Certificate2
         Dim lRet As Long
         Dim buff() As Byte
         Dim cert As String = ""
@@ -635,11 +631,8 @@ err_hndl:
 
     Public Function GetSignCert(ByVal pszStoreName As String, ByVal pszCertName As String) As Boolean Implements ICertService.GetSignCert
         Dim bt As Boolean
-        Dim iCertStore As Long
-        Dim iCertContext As Long
         Try
             mRoutine = "GetSignCert-"
-            mErrorCode = ""
             mErrorCode = ""
             bt = True
             mCertStore = CertOpenSystemStoreA(0, pszStoreName)
@@ -726,12 +719,8 @@ err_handle:
         Dim hCryptProv As Long
         Dim ctxIn As String = vbNullString
         Dim ctxOut As String
-        Dim ErrString As String
-        Dim dwSigners As Long
         Dim lRet As Long
-        Dim i As Long
         Dim rgpb(1) As IntPtr
-        Dim cbIn As Long
         Dim cbOut As Long
         Dim tmp As IntPtr
         Dim pbIn() As Byte = Nothing
@@ -814,8 +803,6 @@ err_handle:
             DecryptParam.dwFlags = 0
             DecryptParam.cbSize = Marshal.SizeOf(DecryptParam)
 
-            Dim pbInPtr As IntPtr = VarPtr(pbIn)
-
             pcbDecrypted = 0
             lRet = CryptDecryptMessageA(DecryptParam, pbIn, cbIn, decrypted, pcbDecrypted, 0)
             If pcbDecrypted = 0 Then
@@ -849,7 +836,6 @@ err_handle:
         Dim ctxOut As String = vbNullString
         Dim pbOut() As Byte
         Dim cbOut As Long
-        Dim rgcbToBeSigned(1) As Long
         Dim rgpbToBeSigned(1) As String
         Dim ctxIn As String = vbNullString
         Dim pbIn() As Byte
@@ -880,7 +866,6 @@ err_handle:
 
         cbOut = 0
         Dim ctx As String
-        Dim pcbToBeSigned As IntPtr = VarPtr(rgcbToBeSigned(0))
 
         lRet = CryptSignMessage(SignParam, 0, 1, pbIn, cbIn, pbOut, cbOut)
         If cbOut = 0 Then
@@ -906,7 +891,6 @@ err_handle:
 
     Public Function VerifyMessage(ByVal iMsg As String) As Boolean Implements ICertService.VerifyMessage
         Dim VerifyParam As CRYPT_VERIFY_MESSAGE_PARA
-        Dim decbin As IntPtr
         Dim rgpcbDecoded(1) As IntPtr
         Dim cbDecoded As Integer
         Dim lRet As Long
@@ -958,7 +942,6 @@ err_handle:
 
     Public Function PFXIsBlob(ByVal iPFXBlobFile As String) As Boolean Implements ICertService.PFXIsBlob
         Dim FileB As CRYPT_DATA_BLOB
-        Dim rlt As Long
         Dim pfxP As IntPtr
         Dim pfxbin() As Byte = Nothing
         mRoutine = "PFXIsBlob-"
@@ -985,7 +968,6 @@ err_handle:
 
     Public Function PFXIsBlobHex(ByVal iPFXBlobHex As String) As Boolean Implements ICertService.PFXIsBlobHex
         Dim FileB As CRYPT_DATA_BLOB
-        Dim rlt As Long
         Dim pfxP As IntPtr
         Dim pfxbin() As Byte = Nothing
         mRoutine = "PFXIsBlob-"
@@ -1012,7 +994,6 @@ err_handle:
 
     Public Function VerifyPFXPassword(ByVal iPFXBlobFile As String, ByVal iPassWord As String) As Boolean Implements ICertService.VerifyPFXPassword
         Dim FileB As CRYPT_DATA_BLOB
-        Dim rlt As Long
         Dim pfxP As IntPtr
         Dim pfxbin() As Byte = Nothing
         Dim pw() As Byte
