@@ -821,11 +821,10 @@ Module modICCWinCard
                 sh = "0x" & sh
             End If
             If show_as = SHOW_AS_CURRENT_PROTOCOL Then
-                ' The values match SCARD_PROTOCOL_T0 (1) and SCARD_PROTOCOL_T1 (2). Combinations
-                ' such as 3 show as Unknown.
-                If li = 1 Then
+                ' Combinations such as SCARD_PROTOCOL_Tx show as Unknown.
+                If li = SCARD_PROTOCOL_T0 Then
                     sh = "T=0"
-                ElseIf li = 2 Then
+                ElseIf li = SCARD_PROTOCOL_T1 Then
                     sh = "T=1"
                 Else
                     sh = "Unknown"
