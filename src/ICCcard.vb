@@ -797,20 +797,20 @@ Err:
         ' and the same values are copied to PublicWork.
         wkByte = TransmitAPDUA("80200010")
         If ErrorCode <> 0 Or SW1 <> 144 Then
-            Dim ABC(0) As Byte
-            ABC(0) = SW1
-            oSW1 = HexByte.BytesToHex(ABC)
-            ABC(0) = SW2
-            oSW2 = HexByte.BytesToHex(ABC)
+            Dim StatusByte(0) As Byte
+            StatusByte(0) = SW1
+            oSW1 = HexByte.BytesToHex(StatusByte)
+            StatusByte(0) = SW2
+            oSW2 = HexByte.BytesToHex(StatusByte)
             oSW12 = Mid(oSW1, 1, 2) & Mid(oSW2, 1, 2)
             PublicWork.Sw1Status = ""
             PublicWork.Sw2Status = ""
             PublicWork.Sw12Status = ""
-            ReDim ABC(0)
-            ABC(0) = SW1
-            PublicWork.Sw1Status = HexByte.BytesToHex(ABC)
-            ABC(0) = SW2
-            PublicWork.Sw2Status = HexByte.BytesToHex(ABC)
+            ReDim StatusByte(0)
+            StatusByte(0) = SW1
+            PublicWork.Sw1Status = HexByte.BytesToHex(StatusByte)
+            StatusByte(0) = SW2
+            PublicWork.Sw2Status = HexByte.BytesToHex(StatusByte)
             PublicWork.Sw12Status = Mid(PublicWork.Sw1Status, 1, 2) & Mid(PublicWork.Sw2Status, 1, 2)
             VerifyPIN2 = "VerifyPin2 Error"
             oErrorCode = "VerifyPIN2-VerifyPin Error"
